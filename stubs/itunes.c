@@ -45,7 +45,7 @@ static void post(int message)
     e.xclient.data.l[0] = bar;
     e.xclient.data.l[1] = message;
     XSendEvent(d, bar, False, NoEventMask, &e);
-    XFlush(d);
+    XSync(d, False);
 }
 
 /* Keeps the zoom control on the point where the bar's hole is: (width - 34, 15) full, (17, 35) mini. */

@@ -14,21 +14,9 @@ static Display *dpy;
 static volatile int hook;
 static HookProc hookProc;
 
-static XErrorHandler previous;
-
-/* A call on a window that is gone fails quietly, as on Windows; other connections' errors go on
-   to the handler that was there before. */
-static int onError(Display *d, XErrorEvent *e)
-{
-    return d == dpy ? 0 : previous(d, e);
-}
-
 static Display *display(void)
 {
-    if (!dpy) {
-        dpy = XOpenDisplay(NULL);
-        previous = XSetErrorHandler(onError);
-    }
+    if (!dpy) dpy = XOpenDisplay(NULL);
     return dpy;
 }
 
