@@ -408,7 +408,7 @@ Public Class Form1
             iResize()
         End If
         ' Kept for the next tick's comparison.
-        GetWindowRect(APICalled, Resized)
+        Resized = r
     End Sub
 
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
