@@ -78,6 +78,8 @@ int main(int argc, char **argv)
     zoom = XCreateWindow(d, DefaultRootWindow(d), 0, 0, 1, 1, 0, CopyFromParent, InputOutput,
                          CopyFromParent, CWOverrideRedirect | CWBackPixel, &over);
     XSelectInput(d, zoom, ButtonPressMask);
+    /* Any other window mapped or restacked wakes the loop below, which raises the zoom control again. */
+    XSelectInput(d, DefaultRootWindow(d), SubstructureNotifyMask);
     XMapWindow(d, player);
     XMapWindow(d, zoom);
     placeZoom();
@@ -110,7 +112,8 @@ int main(int argc, char **argv)
                 width = mini ? 300 : 800;
                 height = mini ? 90 : 600;
                 XResizeWindow(d, player, width, height);
-            } else if (e.type == ClientMessage && (Atom)e.xclient.data.l[0] == deleteWindow) {
+            } else if (e.type == ClientMessage && e.xclient.window == player
+                       && (Atom)e.xclient.data.l[0] == deleteWindow) {
                 post(2002);
                 return 0;
             }

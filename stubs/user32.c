@@ -14,9 +14,25 @@ static Display *dpy;
 static volatile int hook;
 static HookProc hookProc;
 
+static XErrorHandler previous;
+static pthread_once_t opened = PTHREAD_ONCE_INIT;
+
+/* A window that is gone makes a call fail quietly, as on Windows, instead of ending the process;
+   the errors of other connections go on to the handler that was there before. */
+static int onError(Display *d, XErrorEvent *e)
+{
+    return d == dpy ? 0 : previous(d, e);
+}
+
+static void openDisplay(void)
+{
+    dpy = XOpenDisplay(NULL);
+    previous = XSetErrorHandler(onError);
+}
+
 static Display *display(void)
 {
-    if (!dpy) dpy = XOpenDisplay(NULL);
+    pthread_once(&opened, openDisplay);
     return dpy;
 }
 
