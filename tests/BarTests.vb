@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 ''' <summary>
 ''' Drives the real program, started by stubs/start on the test run's display, with the pointer
 ''' through xdotool, and reads the screen. The player opens at (100, 60), 800 x 600, so the bar's
@@ -127,18 +125,24 @@ Public Class BarTests
         Assert.Equal(New Point(Left + 50, Top + 30), Player().Location)
     End Sub
 
-    <Fact>
-    Public Sub CaptionBoxes_ShowHoverAndPressedImages_AndCloseEndsThePlayerAndTheBar()
-        StartAndWaitForTheBar()
-        Pointer("", Boxes(1))
-        Assert.True(Show(Boxes, Hover))
-        Pointer("", New Point(300, 10))
-        Assert.True(Show(Boxes, Normal))
-        Pointer("mousedown 1", Boxes(0))
-        Assert.True(Show({Boxes(0)}, Pressed))
+    ' Over one box all show image 2, off them image 1; the close box pressed shows image 3, and
+    ' released it closes the player, whose plug-in then ends the bar.
+    Private Sub AssertLooks_AndCloseEndsThePlayerAndTheBar(ByVal points() As Point, ByVal over As Point, ByVal away As Point, ByVal close As Point)
+        Pointer("", over)
+        Assert.True(Show(points, Hover))
+        Pointer("", away)
+        Assert.True(Show(points, Normal))
+        Pointer("mousedown 1", close)
+        Assert.True(Show({close}, Pressed))
         Sh("xdotool mouseup 1")
         Assert.True(WaitFor(Function() FindWindowA("iTunes", "iTunes") = 0))
         Assert.True(Ended())
+    End Sub
+
+    <Fact>
+    Public Sub CaptionBoxes_ShowHoverAndPressedImages_AndCloseEndsThePlayerAndTheBar()
+        StartAndWaitForTheBar()
+        AssertLooks_AndCloseEndsThePlayerAndTheBar(Boxes, Boxes(1), New Point(300, 10), Boxes(0))
     End Sub
 
     <Fact>
@@ -147,15 +151,7 @@ Public Class BarTests
         ' The player's own zoom control, at (width - 34, 15) above the bar.
         Pointer("click 1", New Point(766, 15))
         Assert.True(Show(MiniBoxes, Normal))
-        Pointer("", MiniBoxes(0))
-        Assert.True(Show(MiniBoxes, Hover))
-        Pointer("", New Point(100, 300))
-        Assert.True(Show(MiniBoxes, Normal))
-        Pointer("mousedown 1", MiniBoxes(2))
-        Assert.True(Show({MiniBoxes(2)}, Pressed))
-        Sh("xdotool mouseup 1")
-        Assert.True(WaitFor(Function() FindWindowA("iTunes", "iTunes") = 0))
-        Assert.True(Ended())
+        AssertLooks_AndCloseEndsThePlayerAndTheBar(MiniBoxes, MiniBoxes(0), New Point(100, 300), MiniBoxes(2))
     End Sub
 
     <Fact>
