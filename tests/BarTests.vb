@@ -200,7 +200,10 @@ Public Class BarTests
         Assert.True(Show(Boxes, Inactive))
         ' The title drawn from Text_Inactive.bmp, centred: 400 - 30 = 370, 6 down.
         Assert.True(WaitFor(Function() Client(BarClient(), 371, 7) = Color.FromArgb(180, 180, 0)))
-        Assert.True(WaitFor(Function() Sh("xwininfo -root -children").IndexOf("Event Tester") < Sh("xwininfo -root -children").IndexOf("""iTunes"": ()")))
+        Assert.True(WaitFor(Function()
+                                Dim stack As String = Sh("xwininfo -root -children")
+                                Return stack.IndexOf("Event Tester") < stack.IndexOf("""iTunes"": ()")
+                            End Function))
         Pointer("", Boxes(0))
         Threading.Thread.Sleep(300)
         Assert.True(Show(Boxes, Inactive))
