@@ -129,15 +129,15 @@ Public Class Form1
     Public Declare Function FindWindow Lib "user32" Alias "FindWindowA" (ByVal lpClassName As String, ByVal lpWindowName As String) As Integer
     Public Declare Function BringWindowToTop Lib "user32" (ByVal hWnd As Integer) As Boolean
     Public Declare Function ShowWindow Lib "user32" (ByVal hWnd As Integer, ByVal nCmdShow As Integer) As Boolean
-    Public Declare Sub mouse_event Lib "user32" (ByVal dwFlags As Long, ByVal dx As Long, ByVal dy As Long, ByVal cbuttons As Long, ByVal dwExtraInfo As Long) 'For API access
+    Public Declare Sub mouse_event Lib "user32" (ByVal dwFlags As Integer, ByVal dx As Integer, ByVal dy As Integer, ByVal cbuttons As Integer, ByVal dwExtraInfo As Integer) 'For API access
     Public Declare Function GetWindowLong Lib "user32" Alias "GetWindowLongA" (ByVal hwnd As Integer, ByVal nIndex As Long) As Long
     Public Declare Function SetWindowLong Lib "user32" Alias "SetWindowLongA" (ByVal hwnd As Integer, ByVal nIndex As Long, ByVal dwNewLong As Long) As Long
     Public Declare Function SetParent Lib "user32" (ByVal hWndChild As Integer, ByVal hWndNewParent As Integer) As Long
     Public Declare Function UnhookWindowsHookEx Lib "user32" (ByVal hHook As Integer) As Integer
     Public Declare Function SetWindowsHookEx Lib "user32" Alias "SetWindowsHookExA" (ByVal idHook As Integer, ByVal lpfn As MouseHookDelegate, ByVal hmod As Integer, ByVal dwThreadId As Integer) As Integer
-    Public Declare Function CallNextHookEx Lib "user32" (ByVal hHook As Integer, ByVal nCode As Integer, ByVal wParam As Integer, ByVal lParam As Form1.MSLLHOOKSTRUCT) As Integer
+    Public Declare Function CallNextHookEx Lib "user32" (ByVal hHook As Integer, ByVal nCode As Integer, ByVal wParam As Integer, ByRef lParam As Form1.MSLLHOOKSTRUCT) As Integer
     Public Declare Function SetWindowRgn Lib "user32" (ByVal hwnd As Integer, ByVal hRgn As Integer, ByVal bRedraw As Boolean) As Integer
-    Public Declare Function GetSystemMetrics Lib "user32" (ByVal nIndex As Long) As Integer
+    Public Declare Function GetSystemMetrics Lib "user32" (ByVal nIndex As Integer) As Integer
 
     Dim ClsClip1 As Clipping = New Clipping
     Dim MiniMode As Boolean

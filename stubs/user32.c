@@ -36,7 +36,7 @@ static Display *display(void)
     return dpy;
 }
 
-int GetSystemMetrics(long index)
+int GetSystemMetrics(int index)
 {
     /* The caption and frame that Mono draws around a FixedToolWindow form here. */
     return index == 4 ? 19 : index == 7 ? 3 : 0;
@@ -149,7 +149,7 @@ int BringWindowToTop(int hWnd)
     return 1;
 }
 
-void mouse_event(long flags, long dx, long dy, long buttons, long extraInfo)
+void mouse_event(int flags, int dx, int dy, int buttons, int extraInfo)
 {
     Display *d = display();
     Window root = DefaultRootWindow(d), w = root, child;
@@ -220,7 +220,7 @@ int UnhookWindowsHookEx(int hHook)
     return 1;
 }
 
-int CallNextHookEx(int hHook, int code, int wParam, MSLLHOOKSTRUCT lParam)
+int CallNextHookEx(int hHook, int code, int wParam, MSLLHOOKSTRUCT *lParam)
 {
     return 0;
 }
