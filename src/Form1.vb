@@ -404,7 +404,7 @@ Public Class Form1
     ''' </summary>
     Private Sub ResizeTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles ResizeTimer.Elapsed
         GetWindowRect(APICalled, r)
-        If Resized.Left <> 0 And (r.Right - r.Left <> Resized.Right - Resized.Left) Then
+        If Resized.Right - Resized.Left <> 0 And (r.Right - r.Left <> Resized.Right - Resized.Left) Then
             iResize()
         End If
         ' Kept for the next tick's comparison.
