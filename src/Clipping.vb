@@ -19,7 +19,7 @@ Public Class Clipping
                     If x2 <> -1 Then
                         ' The rectangle keeps the bSize/cSize offset, so the region sits inside
                         ' the border.
-                        reg.Union(New Region(New Rectangle(x2, y1, x1 - x2, 1)))
+                        reg.Union(New Rectangle(x2, y1, x1 - x2, 1))
                     End If
                 Else
                     pcolor = bm.GetPixel(x1 - bSize, y1 - cSize)
@@ -31,7 +31,7 @@ Public Class Clipping
                     Else
                         '当前像素相同
                         If x2 <> -1 Then
-                            reg.Union(New Region(New Rectangle(x2, y1, x1 - x2, 1)))
+                            reg.Union(New Rectangle(x2, y1, x1 - x2, 1))
                             x2 = -1
                         End If
                     End If
@@ -98,5 +98,6 @@ Public Class Clipping
                 End If
             Next
         Next
+        Bmp.Dispose() : BmpRight.Dispose()
     End Sub
 End Class

@@ -190,7 +190,9 @@ Public Class Form1
 
         If wParam = WM_MOUSEMOVE Then
             ' Redraws the title on each move with the same centring as Form1_Paint.
-            Me.CreateGraphics.DrawImage(Bitmap.FromFile(iTunesPath & "\skin\" & "Text.bmp"), CInt((r.Right - r.Left) / 2) - CInt(Bitmap.FromFile(iTunesPath & "\skin\Text.bmp").Width / 2), 6, Bitmap.FromFile(iTunesPath & "\skin\Text.bmp").Width, Bitmap.FromFile(iTunesPath & "\skin\Text.bmp").Height)
+            Using g As Graphics = Me.CreateGraphics, BmpText As Image = Bitmap.FromFile(iTunesPath & "\skin\Text.bmp")
+                g.DrawImage(BmpText, CInt((r.Right - r.Left) / 2) - CInt(BmpText.Width / 2), 6, BmpText.Width, BmpText.Height)
+            End Using
             ' This moves the player window, not this form, so the grabbed point stays under the
             ' cursor. eX and eY are client coordinates of this form, whose client area starts at
             ' the player's top-left, so they also serve as the offset into the player window.
@@ -379,7 +381,9 @@ Public Class Form1
         If (r.Bottom - r.Top > 250) Then
             ' The middle width is the player width minus both end caps, e.g. 800 - 9 - 60 = 731
             ' px.
-            ClsClip1.iTunesScan(iTunesPath & "\skin\Left.bmp", iTunesPath & "\skin\Right.bmp", ((r.Right - r.Left) - Bitmap.FromFile(iTunesPath & "\skin\Left.bmp").Width) - Bitmap.FromFile(iTunesPath & "\skin\Right.bmp").Width, CaptionSize, BorderSize)
+            Using BmpLeft As Image = Bitmap.FromFile(iTunesPath & "\skin\Left.bmp"), BmpRight As Image = Bitmap.FromFile(iTunesPath & "\skin\Right.bmp")
+                ClsClip1.iTunesScan(iTunesPath & "\skin\Left.bmp", iTunesPath & "\skin\Right.bmp", ((r.Right - r.Left) - BmpLeft.Width) - BmpRight.Width, CaptionSize, BorderSize)
+            End Using
             Me.ClientSize = ClsClip1.bm.Size
             Me.BackgroundImage = ClsClip1.bm : Me.Region = ClsClip1.reg
             CloseBox.Visible = True : MinBox.Visible = True : MaxBox.Visible = True
@@ -427,7 +431,9 @@ Public Class Form1
                 MiniClose.Image = MiniBoxes(10) : MiniMin.Image = MiniBoxes(10) : MiniMax.Image = MiniBoxes(10)
             Else
                 CloseBox.Image = CaptionBoxes(10) : MinBox.Image = CaptionBoxes(10) : MaxBox.Image = CaptionBoxes(10)
-                Me.CreateGraphics.DrawImage(Bitmap.FromFile(iTunesPath & "\skin\" & "Text_Inactive.bmp"), CInt((r.Right - r.Left) / 2) - CInt(Bitmap.FromFile(iTunesPath & "\skin\Text.bmp").Width / 2), 6, Bitmap.FromFile(iTunesPath & "\skin\Text.bmp").Width, Bitmap.FromFile(iTunesPath & "\skin\Text.bmp").Height)
+                Using g As Graphics = Me.CreateGraphics, BmpInactive As Image = Bitmap.FromFile(iTunesPath & "\skin\" & "Text_Inactive.bmp"), BmpText As Image = Bitmap.FromFile(iTunesPath & "\skin\Text.bmp")
+                    g.DrawImage(BmpInactive, CInt((r.Right - r.Left) / 2) - CInt(BmpText.Width / 2), 6, BmpText.Width, BmpText.Height)
+                End Using
             End If
             ' While iEnabled is False the hover handlers leave the inactive images alone, until
             ' 2006 sets it back.
@@ -458,8 +464,10 @@ Public Class Form1
         If MiniMode = False Then
             ' The title is centred: with a player 800 px wide and text 120 px wide, x = 400 - 60 =
             ' 340, always at y 6.
-            e.Graphics.DrawImage(Bitmap.FromFile(iTunesPath & "\skin\Middle.bmp"), 9, 0, ((r.Right - r.Left) - Bitmap.FromFile(iTunesPath & "\skin\Left.bmp").Width) - Bitmap.FromFile(iTunesPath & "\skin\Right.bmp").Width, Bitmap.FromFile(iTunesPath & "\skin\Middle.bmp").Height)
-            e.Graphics.DrawImage(Bitmap.FromFile(iTunesPath & "\skin\Text.bmp"), CInt((r.Right - r.Left) / 2) - CInt(Bitmap.FromFile(iTunesPath & "\skin\Text.bmp").Width / 2), 6, Bitmap.FromFile(iTunesPath & "\skin\Text.bmp").Width, Bitmap.FromFile(iTunesPath & "\skin\Text.bmp").Height)
+            Using BmpMiddle As Image = Bitmap.FromFile(iTunesPath & "\skin\Middle.bmp"), BmpLeft As Image = Bitmap.FromFile(iTunesPath & "\skin\Left.bmp"), BmpRight As Image = Bitmap.FromFile(iTunesPath & "\skin\Right.bmp"), BmpText As Image = Bitmap.FromFile(iTunesPath & "\skin\Text.bmp")
+                e.Graphics.DrawImage(BmpMiddle, 9, 0, ((r.Right - r.Left) - BmpLeft.Width) - BmpRight.Width, BmpMiddle.Height)
+                e.Graphics.DrawImage(BmpText, CInt((r.Right - r.Left) / 2) - CInt(BmpText.Width / 2), 6, BmpText.Width, BmpText.Height)
+            End Using
         End If
         ' Same hand-back of focus on every paint.
         If Me.Handle.ToInt32() = GetForegroundWindow() Then SetForegroundWindow(APICalled)

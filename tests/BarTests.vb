@@ -125,6 +125,25 @@ Public Class BarTests
         Assert.Equal(New Point(Left + 50, Top + 30), Player().Location)
     End Sub
 
+    ' The bar's resident memory in KB, as ps reads it.
+    Private Function Memory() As Integer
+        Return CInt(Sh("ps -o rss= -p $(pgrep -x -s " & program.Id & " mono)"))
+    End Function
+
+    ' Each move draws the title and repaints the moved bar. Freed, what they load leaves about 0.1 MB
+    ' over 600 moves; kept, 4 MB from the title or 8 MB from the repaints. 100 moves warm up first.
+    <Fact>
+    Public Sub LongDrag_FreesTheImagesAndGraphicsItDrawsWith()
+        StartAndWaitForTheBar()
+        Dim before As Integer, steps As String = " mousemove " & Left + 300 & " " & Top + 10 & " mousedown 1"
+        For i As Integer = 1 To 700
+            If i = 100 Then Sh("xdotool" & steps) : before = Memory() : steps = ""
+            steps &= " mousemove " & Left + 300 + i Mod 40 & " " & Top + 10 + i Mod 20 & " sleep 0.015"
+        Next
+        Sh("xdotool" & steps & " mouseup 1")
+        Assert.True(Memory() - before < 1500, Memory() - before & " KB more")
+    End Sub
+
     ' Over one box all show image 2, off them image 1; the close box pressed shows image 3, and
     ' released it closes the player, whose plug-in then ends the bar.
     Private Sub AssertLooks_AndCloseEndsThePlayerAndTheBar(ByVal points() As Point, ByVal over As Point, ByVal away As Point, ByVal close As Point)
