@@ -141,7 +141,8 @@ Public Class BarTests
             steps &= " mousemove " & Left + 300 + i Mod 40 & " " & Top + 10 + i Mod 20 & " sleep 0.015"
         Next
         Sh("xdotool" & steps & " mouseup 1")
-        Assert.True(Memory() - before < 1500, Memory() - before & " KB more")
+        Dim grown As Integer = Memory() - before
+        Assert.True(grown < 1500, grown & " KB more")
     End Sub
 
     ' Over one box all show image 2, off them image 1; the close box pressed shows image 3, and
