@@ -240,7 +240,7 @@ Public Class Form1
     Private Sub CloseBox_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles CloseBox.MouseUp
         CloseBox.Image = CaptionBoxes(1)
         ' Asks the player window to close; with fForce False the close is not forced.
-        Dim ret As Boolean = EndTask(APICalled, False, False)
+        EndTask(APICalled, False, False)
 
     End Sub
 
@@ -279,7 +279,7 @@ Public Class Form1
 
     Private Sub MiniClose_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MiniClose.MouseUp
         MiniClose.Image = MiniBoxes(1)
-        Dim ret As Boolean = EndTask(APICalled, False, False)
+        EndTask(APICalled, False, False)
     End Sub
 
     Private Sub MiniMin_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MiniMin.MouseDown
@@ -297,8 +297,7 @@ Public Class Form1
 
     Private Sub MaxBox_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MaxBox.MouseUp
         MaxBox.Image = CaptionBoxes(7)
-        Dim PrevPosition As Point : PrevPosition = New Point()
-        PrevPosition = Cursor.Position
+        Dim PrevPosition As Point = Cursor.Position
         ' This clicks the player's own maximize control by moving the cursor onto it and sending a
         ' press and release. With dx and dy of 0 and no absolute flag, mouse_event clicks wherever
         ' the cursor now is. The point is 34 px in from the client's right edge and 15 px below
@@ -315,8 +314,7 @@ Public Class Form1
     End Sub
     Private Sub MiniMax_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MiniMax.MouseUp
         MiniMax.Image = MiniBoxes(7)
-        Dim PrevPosition As Point : PrevPosition = New Point()
-        PrevPosition = Cursor.Position
+        Dim PrevPosition As Point = Cursor.Position
         ' In the mini layout the target is 17 px from the client's left edge and 35 px below its
         ' top.
         Cursor.Position = New Point(Me.Location.X + BorderSize + 17, Me.Location.Y + CaptionSize + 35)
@@ -399,7 +397,7 @@ Public Class Form1
     End Function
 
     Private Sub Form1_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
-        Dim ret As Boolean = EndTask(APICalled, False, False)
+        EndTask(APICalled, False, False)
     End Sub
     ''' <summary>
     ''' Polls every 15 ms on the form's thread through SynchronizingObject. Layout is rebuilt only
