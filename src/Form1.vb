@@ -448,8 +448,8 @@ Public Class Form1
             End If
             iEnabled = True : TopMost = True
             Exit Sub
-        ElseIf m.Msg = 8 Then
-        ElseIf m.Msg = 6 Then
+        ElseIf m.Msg = WM_KILLFOCUS Then
+        ElseIf m.Msg = WM_ACTIVATE Then
             ' When activation leaves this bar as the foreground window, focus goes back to the
             ' player, so the bar does not keep focus. The message still reaches the base WndProc.
             If GetForegroundWindow() <> APICalled And GetForegroundWindow() = Me.Handle.ToInt32() Then SetForegroundWindow(APICalled)
