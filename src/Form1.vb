@@ -429,7 +429,7 @@ Public Class Form1
                 MiniClose.Image = MiniBoxes(10) : MiniMin.Image = MiniBoxes(10) : MiniMax.Image = MiniBoxes(10)
             Else
                 CloseBox.Image = CaptionBoxes(10) : MinBox.Image = CaptionBoxes(10) : MaxBox.Image = CaptionBoxes(10)
-                Using g As Graphics = Me.CreateGraphics, BmpInactive As Image = Bitmap.FromFile(iTunesPath & "\skin\" & "Text_Inactive.bmp"), BmpText As Image = Bitmap.FromFile(iTunesPath & "\skin\Text.bmp")
+                Using g As Graphics = Me.CreateGraphics, BmpInactive As Image = Bitmap.FromFile(iTunesPath & "\skin\Text_Inactive.bmp"), BmpText As Image = Bitmap.FromFile(iTunesPath & "\skin\Text.bmp")
                     g.DrawImage(BmpInactive, CInt((r.Right - r.Left) / 2) - CInt(BmpText.Width / 2), 6, BmpText.Width, BmpText.Height)
                 End Using
             End If
