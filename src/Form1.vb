@@ -330,7 +330,7 @@ Public Class Form1
     ''' "mini_min_3.bmp". A missing file throws, so a skin needs all ten files, and the array needs
     ''' 11 slots.
     ''' </summary>
-    Private Function InitializeBoxes(ByVal bmpArray As Bitmap(), ByVal Type1 As String, ByVal Type2 As String, ByVal Type3 As String, ByVal Prefix As String)
+    Private Sub InitializeBoxes(ByVal bmpArray As Bitmap(), ByVal Type1 As String, ByVal Type2 As String, ByVal Type3 As String, ByVal Prefix As String)
         Dim i As Short = 1, a As Short = 1
         Do
             bmpArray(a) = Bitmap.FromFile(iTunesPath & "\skin\" & Prefix & Type1 & "_" & i & ".bmp")
@@ -351,7 +351,7 @@ Public Class Form1
         For a = 1 To bmpArray.Length - 1
             bmpArray(a).MakeTransparent(Color.Magenta)
         Next
-    End Function
+    End Sub
 
     Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Runs only when the command line ends in "dll_load"; otherwise it explains and ends the
@@ -373,7 +373,7 @@ Public Class Form1
         iResize()
     End Sub
 
-    Private Function iResize()
+    Private Sub iResize()
         ' A player window taller than 250 px gets the full bar; anything shorter gets the mini
         ' layout.
         If (r.Bottom - r.Top > 250) Then
@@ -394,7 +394,7 @@ Public Class Form1
             MiniMax.Visible = True : MiniMin.Visible = True : MiniClose.Visible = True
             MiniMode = True
         End If
-    End Function
+    End Sub
 
     Private Sub Form1_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
         EndTask(APICalled, False, False)
