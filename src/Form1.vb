@@ -142,7 +142,7 @@ Public Class Form1
     Dim ClsClip1 As Clipping = New Clipping
     Dim MiniMode As Boolean
     Dim iEnabled As Boolean
-    Dim APICalled As Integer
+    Dim PlayerHandle As Integer
     Dim eX As Integer, eY As Integer, MouseHandle As Integer
     Dim r As Form1.RECT, Resized As Form1.RECT
     Dim iTunesPath As String
@@ -198,7 +198,7 @@ Public Class Form1
             ' the player's top-left, so they also serve as the offset into the player window.
             ' Example: grab at (40, 10) with the cursor at (500, 300) puts the player at (460,
             ' 290). This form follows in the 2003 branch of WndProc.
-            SetWindowPos(APICalled, HWND_NOTOPMOST, Cursor.Position.X - eX, Cursor.Position.Y - eY, 0, 0, SWP_NOSIZE)
+            SetWindowPos(PlayerHandle, HWND_NOTOPMOST, Cursor.Position.X - eX, Cursor.Position.Y - eY, 0, 0, SWP_NOSIZE)
         End If
 
         Return CallNextHookEx(MouseHandle, Code, wParam, lParam)
@@ -240,7 +240,7 @@ Public Class Form1
     Private Sub CloseBox_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles CloseBox.MouseUp
         CloseBox.Image = CaptionBoxes(1)
         ' Asks the player window to close; with fForce False the close is not forced.
-        EndTask(APICalled, False, False)
+        EndTask(PlayerHandle, False, False)
 
     End Sub
 
@@ -250,7 +250,7 @@ Public Class Form1
 
     Private Sub MinBox_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MinBox.MouseUp
         MinBox.Image = CaptionBoxes(4)
-        ShowWindow(APICalled, SW_MINIMIZE)
+        ShowWindow(PlayerHandle, SW_MINIMIZE)
     End Sub
 
     Private Sub MaxBox_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MaxBox.MouseDown
@@ -279,7 +279,7 @@ Public Class Form1
 
     Private Sub MiniClose_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MiniClose.MouseUp
         MiniClose.Image = MiniBoxes(1)
-        EndTask(APICalled, False, False)
+        EndTask(PlayerHandle, False, False)
     End Sub
 
     Private Sub MiniMin_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MiniMin.MouseDown
@@ -288,7 +288,7 @@ Public Class Form1
 
     Private Sub MiniMin_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MiniMin.MouseUp
         MiniMin.Image = MiniBoxes(4)
-        ShowWindow(APICalled, SW_MINIMIZE)
+        ShowWindow(PlayerHandle, SW_MINIMIZE)
     End Sub
 
     Private Sub MiniMax_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MiniMax.MouseDown
@@ -310,7 +310,7 @@ Public Class Form1
         Cursor.Position = PrevPosition
         ' The player's size may have changed, so the cached rectangle is refreshed for painting
         ' and layout.
-        GetWindowRect(APICalled, r)
+        GetWindowRect(PlayerHandle, r)
     End Sub
     Private Sub MiniMax_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MiniMax.MouseUp
         MiniMax.Image = MiniBoxes(7)
@@ -322,7 +322,7 @@ Public Class Form1
         mouse_event(MOUSEEVENTF_LEFTUP, 0, 0, 0, 0)
         System.Threading.Thread.Sleep(200)
         Cursor.Position = PrevPosition
-        GetWindowRect(APICalled, r)
+        GetWindowRect(PlayerHandle, r)
     End Sub
     ''' <summary>
     ''' Loads three states per button from the skin folder, named prefix, type, underscore, state
@@ -362,8 +362,8 @@ Public Class Form1
         End If
         ' Both class name and title must match. With no match the handle is 0 and the rectangle
         ' stays zero.
-        APICalled = FindWindow("iTunes", "iTunes")
-        GetWindowRect(APICalled, r)
+        PlayerHandle = FindWindow("iTunes", "iTunes")
+        GetWindowRect(PlayerHandle, r)
         iEnabled = True
         ' Shifting left by the frame width and up by the caption height puts this form's client
         ' area exactly on the player's top-left corner. The drag offsets and the maximize click
@@ -397,7 +397,7 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
-        EndTask(APICalled, False, False)
+        EndTask(PlayerHandle, False, False)
     End Sub
     ''' <summary>
     ''' Polls every 15 ms on the form's thread through SynchronizingObject. Layout is rebuilt only
@@ -405,7 +405,7 @@ Public Class Form1
     ''' the first tick never rebuilds.
     ''' </summary>
     Private Sub ResizeTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles ResizeTimer.Elapsed
-        GetWindowRect(APICalled, r)
+        GetWindowRect(PlayerHandle, r)
         If Resized.Right - Resized.Left <> 0 And (r.Right - r.Left <> Resized.Right - Resized.Left) Then
             iResize()
         End If
@@ -417,7 +417,7 @@ Public Class Form1
         ' The custom message numbers handled here end with Exit Sub and never reach the base
         ' WndProc. 2003 realigns the bar with the player.
         If m.Msg = 2003 Then
-            GetWindowRect(APICalled, r)
+            GetWindowRect(PlayerHandle, r)
             Me.Location = New Point(r.Left - BorderSize, r.Top - CaptionSize)
             Exit Sub
         ElseIf m.Msg = 2008 Then
@@ -452,7 +452,7 @@ Public Class Form1
         ElseIf m.Msg = WM_ACTIVATE Then
             ' When activation leaves this bar as the foreground window, focus goes back to the
             ' player, so the bar does not keep focus. The message still reaches the base WndProc.
-            If GetForegroundWindow() <> APICalled And GetForegroundWindow() = Me.Handle.ToInt32() Then SetForegroundWindow(APICalled)
+            If GetForegroundWindow() <> PlayerHandle And GetForegroundWindow() = Me.Handle.ToInt32() Then SetForegroundWindow(PlayerHandle)
         End If
         MyBase.WndProc(m)
     End Sub
@@ -468,6 +468,6 @@ Public Class Form1
             End Using
         End If
         ' Same hand-back of focus on every paint.
-        If Me.Handle.ToInt32() = GetForegroundWindow() Then SetForegroundWindow(APICalled)
+        If Me.Handle.ToInt32() = GetForegroundWindow() Then SetForegroundWindow(PlayerHandle)
     End Sub
 End Class
