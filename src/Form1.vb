@@ -423,7 +423,7 @@ Public Class Form1
         ElseIf m.Msg = 2008 Then
             ' The foreground window is read before TopMost is cleared, so that window can be
             ' raised above the bar afterwards.
-            Dim ret As Integer = GetForegroundWindow()
+            Dim Foreground As Integer = GetForegroundWindow()
             If MiniMode = True Then
                 ' In the inactive look all three buttons show image 10.
                 MiniClose.Image = MiniBoxes(10) : MiniMin.Image = MiniBoxes(10) : MiniMax.Image = MiniBoxes(10)
@@ -436,7 +436,7 @@ Public Class Form1
             ' While iEnabled is False the hover handlers leave the inactive images alone, until
             ' 2006 sets it back.
             iEnabled = False : TopMost = False
-            BringWindowToTop(ret)
+            BringWindowToTop(Foreground)
             Exit Sub
         ElseIf m.Msg = 2002 Then
             End
